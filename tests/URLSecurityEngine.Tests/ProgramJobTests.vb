@@ -4,7 +4,7 @@
 Public Class ProgramJobTests
 
     ' Header {"alg":"HS256","typ":"JWT"}, payload {"sub":"1","aud":["a",5,"b"],"exp":1700000000}.
-    Friend Const Jwt As String = "eyJhbGciOiJIUzI1NiIsInR5cCI6IkpXVCJ9.eyJzdWIiOiIxIiwiYXVkIjpbImEiLDUsImIiXSwiZXhwIjoxNzAwMDAwMDAwfQ.sig"
+    Private Const Jwt As String = "eyJhbGciOiJIUzI1NiIsInR5cCI6IkpXVCJ9.eyJzdWIiOiIxIiwiYXVkIjpbImEiLDUsImIiXSwiZXhwIjoxNzAwMDAwMDAwfQ.sig"
 
     ' Base64 of "https://evil.example/x?y=1".
     Private Const NestedBase64 As String = "aHR0cHM6Ly9ldmlsLmV4YW1wbGUveD95PTE="
