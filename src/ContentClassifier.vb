@@ -113,7 +113,9 @@ Public NotInheritable Class ContentClassifier
 
     Private Shared Function IsIpAddress(ByVal value As String) As Boolean
         Dim address As System.Net.IPAddress = Nothing
-        Return IPAddress.TryParse(value, address)
+        ' The parser also takes short IPv4 forms such as "42" or "3.14", so IPv4 needs four parts.
+        Return IPAddress.TryParse(value, address) AndAlso
+            (address.AddressFamily <> AddressFamily.InterNetwork OrElse value.Split("."c).Length = 4)
     End Function
 
     Private Shared Function IsGuid(ByVal value As String) As Boolean

@@ -15,6 +15,8 @@ Public Class ContentClassifierTests
     <InlineData("tom@example.com", "Email Address")>
     <InlineData("Tom <tom@example.com>", "Plain Text")>
     <InlineData("127.0.0.1", "IPv4 Address")>
+    <InlineData("42", "Plain Text")>
+    <InlineData("3.14", "Plain Text")>
     <InlineData("::1", "IPv6 Address")>
     <InlineData("d3b07384-d9a0-4c9f-8f3b-1a2b3c4d5e6f", "GUID")>
     <InlineData("hello world", "Plain Text")>
