@@ -1,7 +1,5 @@
-Imports System.Net.Mail
 Imports System.Text
 Imports System.Text.Json
-Imports System.Text.Json.Serialization
 
 ''' <summary>
 ''' Exit codes are 0 for success, 1 for usage or argument errors, and 10 for unexpected failures.

@@ -1,8 +1,3 @@
-Imports Microsoft.VisualBasic.CompilerServices
-Imports System
-Imports System.IO
-Imports System.Text
-
 ''' <summary>
 ''' Public entry point for analyzing URLs and sub-URLs.
 ''' </summary>
