@@ -46,11 +46,11 @@ Public NotInheritable Class ContentClassifier
         End If
 
         If IsIpAddress(cleaned) Then
-            Dim address As System.Net.IPAddress = Nothing
+            Dim address As IPAddress = Nothing
 
             ' TryParse is repeated here to read the address family. If the family is neither IPv4
             ' nor IPv6, classification continues with the GUID test.
-            If System.Net.IPAddress.TryParse(cleaned, address) Then
+            If IPAddress.TryParse(cleaned, address) Then
                 If address.AddressFamily = AddressFamily.InterNetwork Then
                     Return "IPv4 Address"
                 End If
@@ -112,7 +112,7 @@ Public NotInheritable Class ContentClassifier
     End Function
 
     Private Shared Function IsIpAddress(ByVal value As String) As Boolean
-        Dim address As System.Net.IPAddress = Nothing
+        Dim address As IPAddress = Nothing
         ' The parser also takes short IPv4 forms such as "42" or "3.14", so IPv4 needs four parts.
         Return IPAddress.TryParse(value, address) AndAlso
             (address.AddressFamily <> AddressFamily.InterNetwork OrElse value.Split("."c).Length = 4)

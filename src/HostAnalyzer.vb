@@ -35,10 +35,10 @@ Public NotInheritable Class HostAnalyzer
     End Function
 
     Private Shared Sub AnalyzeHostType(ByVal host As String, ByVal result As HostAnalysisResult)
-        Dim address As System.Net.IPAddress = Nothing
+        Dim address As IPAddress = Nothing
 
         ' Any host that does not parse as an IP address is treated as a domain.
-        If System.Net.IPAddress.TryParse(host, address) Then
+        If IPAddress.TryParse(host, address) Then
             Select Case address.AddressFamily
                 Case AddressFamily.InterNetwork
                     result.HostType = "IPv4 Address"

@@ -11,7 +11,7 @@ Public NotInheritable Class JwtAnalyzer
     ''' With throwOnInvalidBytes, malformed UTF-8 raises DecoderFallbackException, which Analyze
     ''' reports as failure instead of decoding replacement characters.
     ''' </summary>
-    Private Shared ReadOnly StrictUtf8 As New System.Text.UTF8Encoding(encoderShouldEmitUTF8Identifier:=False, throwOnInvalidBytes:=True)
+    Private Shared ReadOnly StrictUtf8 As New UTF8Encoding(encoderShouldEmitUTF8Identifier:=False, throwOnInvalidBytes:=True)
 
     Private Sub New()
     End Sub
