@@ -158,7 +158,7 @@ Public NotInheritable Class EncodingAnalyzer
         ' Counts non-control characters plus carriage return, line feed and tab.
         For Each c In value
             If Not Char.IsControl(c) _
-               OrElse c = ControlChars.CrLf.Chars(0) _
+               OrElse c = ControlChars.Cr _
                OrElse c = ControlChars.Lf _
                OrElse c = ControlChars.Tab Then
 

@@ -23,7 +23,7 @@ Public NotInheritable Class EngineInfo
                 Dim value = informationalVersion.InformationalVersion
 
                 ' Remove an optional build metadata suffix such as +abcdef.
-                Dim plusIndex = value.IndexOf(ChrW(43))
+                Dim plusIndex = value.IndexOf("+"c)
 
                 ' Example: "1.4.0+abcdef" becomes "1.4.0". A value without '+' is returned
                 ' unchanged.
